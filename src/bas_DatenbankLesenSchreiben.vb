@@ -34,6 +34,7 @@ Module bas_DatenbankLesenSchreiben
                 zeile = reader.ReadLine()
                 If zeile = suchen02 Then Ausgabe = reader.ReadLine()
             Loop While Not zeile Is Nothing
+            reader.Close()
         Catch ex As Exception
 
         End Try
@@ -96,7 +97,16 @@ Module bas_DatenbankLesenSchreiben
                 conn.Open("Provider = SQLOLEDB;INTEGRATED SECURITY=SSPI;PERSIST SECURITY INFO=FALSE;USER ID=;Initial Catalog = " & DatenbankName & " ;Data Source = " & SQLServerName)
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
+    End Sub
+
+    ' Closes a recordset that an error left open, so that the next job can open it again.
+    Sub RecordsetSchliessen(ByVal Satz As ADODB.Recordset)
+        If Satz.State = 1 Then
+            If Satz.EditMode <> 0 Then Satz.CancelUpdate()
+            Satz.Close()
+        End If
     End Sub
 
     Public Sub LieferscheineEmpfangen(ByVal LieferscheinStringEmpfang)
@@ -158,6 +168,7 @@ Module bas_DatenbankLesenSchreiben
             rs.Update()
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -229,6 +240,7 @@ Module bas_DatenbankLesenSchreiben
             rs.Update()
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -254,6 +266,7 @@ Module bas_DatenbankLesenSchreiben
             End If
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -317,6 +330,7 @@ Module bas_DatenbankLesenSchreiben
             rs.Update()
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -388,6 +402,7 @@ Module bas_DatenbankLesenSchreiben
             rs.Update()
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -413,6 +428,7 @@ Module bas_DatenbankLesenSchreiben
             End If
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message & " / " & SpaltenName & " / " & SpaltenTyp)
         End Try
     End Sub
@@ -468,6 +484,7 @@ Module bas_DatenbankLesenSchreiben
             rs.Update()
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs)
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -537,6 +554,8 @@ Module bas_DatenbankLesenSchreiben
             bas_SendenEmpfangen.Senden("client.Anzahl.Artikel|Artikelanzahl empfangen: " & rs.RecordCount)
             rs.Close()
         Catch ex As Exception
+            RecordsetSchliessen(rs2)
+            RecordsetSchliessen(rs)
             MsgBox("Artikel senden: " & ex.Message)
         End Try
     End Sub

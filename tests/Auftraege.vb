@@ -54,10 +54,7 @@ Public Class Auftraege
         Assert.Equal("", IniAuslesen(IniPfad, "[Fehlt]"))
     End Sub
 
-    ' IniAuslesen leaves its reader open until the garbage collector closes it.
     Shared Sub IniSchreiben(ByVal Inhalt As String)
-        GC.Collect()
-        GC.WaitForPendingFinalizers()
         IO.File.WriteAllText(IniPfad, Inhalt)
         DatabaseIniAuslesen()
         DatenbankVerbindung()
@@ -69,7 +66,8 @@ Public Class Auftraege
         Datenbank("INSERT INTO tbl_S_ServiceBerechtigung01 VALUES (@0, @1)", "1000", "M1")
         Dim Original = IO.File.ReadAllText(IniPfad)
         Try
-            IniSchreiben(Original.Replace("wjBTdL", "wjBTdX"))
+            ' The failed login goes to MsgBox, which throws with no display.
+            Assert.Throws(Of TypeInitializationException)(Sub() IniSchreiben(Original.Replace("wjBTdL", "wjBTdX")))
             Assert.Equal("", LizenzAuslesen("1"))
             IniSchreiben(Original.Replace("mobil", ""))
             Assert.Equal("FEHLER", LizenzAuslesen("1"))
@@ -92,6 +90,7 @@ Public Class Auftraege
     <InlineData("client.Rechnung.|RechnungNr;", "tbl_FA02_Rechnung")>
     Sub Kopf_einfuegen_dann_aendern(ByVal Zeile As String, ByVal Tabelle As String)
         Datenbank("DELETE FROM " & Tabelle)
+        Geraet(Zeile & "K-1;Unbekannt;1;")
         Geraet(Zeile & "K-1;AdressenNr;A-1;Betrag;12.5;Menge;2;geprueft02;1;Text01;a|b;")
         Assert.Equal({CObj("A-1"), 12.5D, 2.0, True, "a" & vbCrLf & "b"}, Datenbank("SELECT AdressenNr, Betrag, Menge, geprueft02, Text01 FROM " & Tabelle))
         Geraet(Zeile & "K-1;Betrag;;Menge;;geprueft02;;")
@@ -103,6 +102,7 @@ Public Class Auftraege
     <InlineData("client.RechnungPositionen.|x;x;RechnungNr;", "tbl_FA02_Rechnung_Positionen")>
     Sub Positionen_nach_Nummer_und_Pos(ByVal Zeile As String, ByVal Tabelle As String)
         Datenbank("DELETE FROM " & Tabelle)
+        Geraet(Zeile & "K-1;Pos;1;Menge;Zwei;")
         Geraet(Zeile & "K-1;Pos;1;Menge;2;Preis;3.5;", Zeile & "K-1;Pos;2;Menge;4;", Zeile & "K-1;Pos;1;Menge;;")
         Assert.Equal("1:NULL:3.50,2:4:NULL", Datenbank("SELECT GROUP_CONCAT(CONCAT_WS(':', Pos, IFNULL(Menge, 'NULL'), IFNULL(Preis, 'NULL')) ORDER BY Pos) FROM " & Tabelle)(0))
     End Sub
@@ -113,6 +113,7 @@ Public Class Auftraege
     Sub RichText_in_die_Spalte_des_Kopfes(ByVal Zeile As String, ByVal Tabelle As String, ByVal Nummer As String)
         Datenbank("DELETE FROM " & Tabelle)
         Datenbank("INSERT INTO " & Tabelle & " (" & Nummer & ") VALUES (@0)", "K-1")
+        Geraet(Zeile & "K-1;Unbekannt;x")
         Geraet(Zeile & "K-1;Text01;Zeile 1|Zeile 2; mit Semikolon", Zeile & "K-9;Text01;nichts")
         Assert.Equal({CObj(1L), "Zeile 1" & vbCrLf & "Zeile 2; mit Semikolon"}, Datenbank("SELECT (SELECT COUNT(*) FROM " & Tabelle & "), Text01 FROM " & Tabelle))
     End Sub
@@ -120,6 +121,7 @@ Public Class Auftraege
     <Fact>
     Sub Adresse_einfuegen_dann_aendern()
         Datenbank("DELETE FROM tbl_AD_Adressen")
+        Geraet("client.Adresse.|AdressenNr;A-1;Unbekannt;1;")
         Geraet("client.Adresse.|AdressenNr;A-1;Name1;Muster|GmbH;Rabatt;3;OK_Geprueft;1;", "client.Adresse.|AdressenNr;A-1;Ort;Berlin;Rabatt;;OK_Geprueft;;")
         Assert.Equal({CObj(1L), "Muster" & vbCrLf & "GmbH", "Berlin", 3.0, True}, Datenbank("SELECT (SELECT COUNT(*) FROM tbl_AD_Adressen), Name1, Ort, Rabatt, OK_Geprueft FROM tbl_AD_Adressen"))
     End Sub
@@ -136,6 +138,12 @@ Public Class Auftraege
         Assert.Equal(2 * 83, Split(Antwort(0), ";").Length - 1)
         Assert.Equal("client.Anzahl.Artikel|Artikelanzahl empfangen: 1", Antwort(1))
         Assert.Equal("A-1:0:1,A-2:0:1", Datenbank("SELECT GROUP_CONCAT(CONCAT_WS(':', Artikel_Nr, M1, M2) ORDER BY Artikel_Nr) FROM tbl_L2_ArtikelSync")(0))
+        ' A device that drops the connection at once: a send fails, and the next request is still served.
+        Using Client As New Net.Sockets.TcpClient("localhost", 4711)
+            Dim Anfrage = System.Text.Encoding.UTF8.GetBytes("client.Artikel.|M2" & vbCrLf)
+            Client.GetStream().Write(Anfrage, 0, Anfrage.Length)
+        End Using
+        Assert.StartsWith("client.Anzahl.Artikel|", Geraet("client.Artikel.|M2").Last())
     End Sub
 
 End Class

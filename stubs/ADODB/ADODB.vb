@@ -40,12 +40,14 @@ Public Class Recordset
     Friend Zeilen As New List(Of Object())
     Friend Zeile As Integer
     Friend Geaendert As New List(Of Integer)
+    Friend Vorher As New List(Of Object) ' the changed columns' values before the change, for CancelUpdate
     Dim Verbindung As MySqlConnection
     Dim Tabelle, Bedingung As String
-    Dim Neu As Boolean
+    Dim Neu, Offen As Boolean
+    Dim ZeileVorNeu As Integer
 
     Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection, ByVal CursorType As CursorTypeEnum, ByVal LockType As LockTypeEnum)
-        Close()
+        If Offen Then Throw New InvalidOperationException("The recordset is already open.")
         Verbindung = ActiveConnection.Verbindung
         Dim Teile = Regex.Match(Source, "FROM\s+(\w+)(?:\s+WHERE\s*(.*))?", RegexOptions.IgnoreCase).Groups
         Tabelle = Teile(1).Value
@@ -62,7 +64,22 @@ Public Class Recordset
                 Zeilen.Add(Werte)
             End While
         End Using
+        Offen = True
     End Sub
+
+    ' ADO's ObjectStateEnum: adStateClosed 0, adStateOpen 1
+    Public ReadOnly Property State As Integer
+        Get
+            Return If(Offen, 1, 0)
+        End Get
+    End Property
+
+    ' ADO's EditModeEnum: adEditNone 0, adEditInProgress 1, adEditAdd 2
+    Public ReadOnly Property EditMode As Integer
+        Get
+            Return If(Neu, 2, If(Geaendert.Count > 0, 1, 0))
+        End Get
+    End Property
 
     Public ReadOnly Property BOF As Boolean
         Get
@@ -95,6 +112,7 @@ Public Class Recordset
             Werte(i) = DBNull.Value
         Next
         Zeilen.Add(Werte)
+        ZeileVorNeu = Zeile
         Zeile = Zeilen.Count - 1
         Neu = True
     End Sub
@@ -112,6 +130,22 @@ Public Class Recordset
         End If
         Befehl.ExecuteNonQuery()
         Geaendert.Clear()
+        Vorher.Clear()
+        Neu = False
+    End Sub
+
+    Public Sub CancelUpdate()
+        If EditMode = 0 Then Throw New InvalidOperationException("There is no change to cancel.")
+        If Neu Then
+            Zeilen.RemoveAt(Zeile)
+            Zeile = ZeileVorNeu
+        Else
+            For i = 0 To Geaendert.Count - 1
+                Zeilen(Zeile)(Geaendert(i)) = Vorher(i)
+            Next
+        End If
+        Geaendert.Clear()
+        Vorher.Clear()
         Neu = False
     End Sub
 
@@ -120,12 +154,13 @@ Public Class Recordset
     End Sub
 
     Public Sub Close()
+        If Not Offen Then Throw New InvalidOperationException("The recordset is not open.")
+        If EditMode <> 0 Then Throw New InvalidOperationException("Call Update or CancelUpdate before Close.")
+        Offen = False
         Namen.Clear()
         Typen.Clear()
         Zeilen.Clear()
-        Geaendert.Clear()
         Zeile = 0
-        Neu = False
     End Sub
 End Class
 
@@ -164,8 +199,8 @@ Public Class Field
         End Get
         Set(ByVal Wert As Object)
             If Not TypeOf Wert Is DBNull Then Wert = CTypeDynamic(Wert, Satz.Typen(Spalte))
+            If Not Satz.Geaendert.Contains(Spalte) Then Satz.Geaendert.Add(Spalte) : Satz.Vorher.Add(Value)
             Satz.Zeilen(Satz.Zeile)(Spalte) = Wert
-            If Not Satz.Geaendert.Contains(Spalte) Then Satz.Geaendert.Add(Spalte)
         End Set
     End Property
 End Class
