@@ -101,7 +101,7 @@ Module bas_DatenbankLesenSchreiben
         End Try
     End Sub
 
-    ' Closes a recordset that an error left open, so that the next job can open it again.
+    ' Recordset schliessen, das ein Fehler offen gelassen hat, damit der naechste Auftrag es wieder oeffnen kann
     Sub RecordsetSchliessen(ByVal Satz As ADODB.Recordset)
         If Satz.State = 1 Then
             If Satz.EditMode <> 0 Then Satz.CancelUpdate()
