@@ -144,7 +144,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Mid(LieferscheinStringEmpfang, Start, StartNeu - Start)
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
-                SpaltenTyp = Rs.Fields(SpaltenName).Type
+                SpaltenTyp = rs.Fields(SpaltenName).Type
                 If SpaltenName = "geprueft02" Then
 
                 End If
@@ -223,7 +223,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Mid(LieferscheinPositionenStringEmpfang, Start, StartNeu - Start)
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
-                SpaltenTyp = Rs.Fields(SpaltenName).Type
+                SpaltenTyp = rs.Fields(SpaltenName).Type
 
                 If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
@@ -308,7 +308,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Mid(RechnungStringEmpfang, Start, StartNeu - Start)
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
-                SpaltenTyp = Rs.Fields(SpaltenName).Type
+                SpaltenTyp = rs.Fields(SpaltenName).Type
                 If SpaltenName = "geprueft02" Then
 
                 End If
@@ -385,7 +385,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Mid(RechnungPositionenStringEmpfang, Start, StartNeu - Start)
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
-                SpaltenTyp = Rs.Fields(SpaltenName).Type
+                SpaltenTyp = rs.Fields(SpaltenName).Type
 
                 If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
@@ -470,7 +470,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Mid(AdresseStringEmpfang, Start, StartNeu - Start)
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
-                SpaltenTyp = Rs.Fields(SpaltenName).Type
+                SpaltenTyp = rs.Fields(SpaltenName).Type
                 If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
