@@ -3,7 +3,6 @@ Imports adodb
 Module bas_DatenbankLesenSchreiben
 
     Dim PfadDatenbank As String
-    Dim suchen02 As String
 
     Dim SQLServerName As String
     Dim DatenbankName As String
@@ -23,7 +22,6 @@ Module bas_DatenbankLesenSchreiben
 
 
     Public Function IniAuslesen(PfadDatei, Suchen)
-        suchen02 = Suchen
         Dim reader As System.IO.StreamReader
         Dim zeile, Ausgabe As String
 
@@ -32,7 +30,7 @@ Module bas_DatenbankLesenSchreiben
             reader = My.Computer.FileSystem.OpenTextFileReader(PfadDatei)
             Do
                 zeile = reader.ReadLine()
-                If zeile = suchen02 Then Ausgabe = reader.ReadLine()
+                If zeile = Suchen Then Ausgabe = reader.ReadLine()
             Loop While Not zeile Is Nothing
             reader.Close()
         Catch ex As Exception
