@@ -42,11 +42,11 @@ Module bas_DatenbankLesenSchreiben
     Public Function SQLKennwort(ByVal Kennwort)
         Dim Anzeige As String
         Anzeige = ""
-        Dim SchleifenZaehler2 As String
-        SchleifenZaehler2 = 5
-        While (Len(Kennwort) > SchleifenZaehler2) = True
-            Anzeige = Anzeige + Mid(Kennwort, SchleifenZaehler2 + 1, 1)
-            SchleifenZaehler2 = SchleifenZaehler2 + 6
+        Dim SchleifenZaehler As Integer
+        SchleifenZaehler = 5
+        While (Len(Kennwort) > SchleifenZaehler) = True
+            Anzeige = Anzeige + Mid(Kennwort, SchleifenZaehler + 1, 1)
+            SchleifenZaehler = SchleifenZaehler + 6
         End While
         Return Anzeige
     End Function
