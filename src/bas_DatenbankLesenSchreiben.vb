@@ -488,7 +488,7 @@ Module bas_DatenbankLesenSchreiben
     End Sub
 
     Public Sub ArtikelSenden(ByVal Mobil)
-        Dim Spaltenindex As Double = 0 'Spaltenindex
+        Dim Spaltenindex As Integer = 0
         Dim Inhalt As String = ""
         Dim ZeichenInhalt As String = ""
         Try
