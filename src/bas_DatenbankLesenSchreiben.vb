@@ -101,8 +101,8 @@ Module bas_DatenbankLesenSchreiben
 
     ' Recordset schliessen, das ein Fehler offen gelassen hat, damit der naechste Auftrag es wieder oeffnen kann
     Sub RecordsetSchliessen(ByVal Satz As ADODB.Recordset)
-        If Satz.State = 1 Then
-            If Satz.EditMode <> 0 Then Satz.CancelUpdate()
+        If Satz.State = ADODB.ObjectStateEnum.adStateOpen Then
+            If Satz.EditMode <> ADODB.EditModeEnum.adEditNone Then Satz.CancelUpdate()
             Satz.Close()
         End If
     End Sub
@@ -146,11 +146,11 @@ Module bas_DatenbankLesenSchreiben
                 If SpaltenName = "geprueft02" Then
 
                 End If
-                If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
+                If SpaltenTyp = ADODB.DataTypeEnum.adDouble Or SpaltenTyp = ADODB.DataTypeEnum.adBoolean Or SpaltenTyp = ADODB.DataTypeEnum.adNumeric Or SpaltenTyp = ADODB.DataTypeEnum.adDBTimeStamp Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
                     Else
-                        If SpaltenTyp = 11 Then ' Boolean
+                        If SpaltenTyp = ADODB.DataTypeEnum.adBoolean Then
                             rs.Fields(SpaltenName).Value = False
                         Else
                             rs.Fields(SpaltenName).Value = DBNull.Value
@@ -223,7 +223,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
                 SpaltenTyp = rs.Fields(SpaltenName).Type
 
-                If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
+                If SpaltenTyp = ADODB.DataTypeEnum.adDouble Or SpaltenTyp = ADODB.DataTypeEnum.adBoolean Or SpaltenTyp = ADODB.DataTypeEnum.adNumeric Or SpaltenTyp = ADODB.DataTypeEnum.adDBTimeStamp Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
                     Else
@@ -310,11 +310,11 @@ Module bas_DatenbankLesenSchreiben
                 If SpaltenName = "geprueft02" Then
 
                 End If
-                If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
+                If SpaltenTyp = ADODB.DataTypeEnum.adDouble Or SpaltenTyp = ADODB.DataTypeEnum.adBoolean Or SpaltenTyp = ADODB.DataTypeEnum.adNumeric Or SpaltenTyp = ADODB.DataTypeEnum.adDBTimeStamp Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
                     Else
-                        If SpaltenTyp = 11 Then ' Boolean
+                        If SpaltenTyp = ADODB.DataTypeEnum.adBoolean Then
                             rs.Fields(SpaltenName).Value = False
                         Else
                             rs.Fields(SpaltenName).Value = DBNull.Value
@@ -385,7 +385,7 @@ Module bas_DatenbankLesenSchreiben
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
                 SpaltenTyp = rs.Fields(SpaltenName).Type
 
-                If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
+                If SpaltenTyp = ADODB.DataTypeEnum.adDouble Or SpaltenTyp = ADODB.DataTypeEnum.adBoolean Or SpaltenTyp = ADODB.DataTypeEnum.adNumeric Or SpaltenTyp = ADODB.DataTypeEnum.adDBTimeStamp Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
                     Else
@@ -469,7 +469,7 @@ Module bas_DatenbankLesenSchreiben
                 Start = StartNeu + 1
                 SpaltenWert = Replace(SpaltenWert, "|", vbNewLine)
                 SpaltenTyp = rs.Fields(SpaltenName).Type
-                If SpaltenTyp = 5 Or SpaltenTyp = 11 Or SpaltenTyp = 131 Or SpaltenTyp = 135 Then  'NUMERIC Spalte
+                If SpaltenTyp = ADODB.DataTypeEnum.adDouble Or SpaltenTyp = ADODB.DataTypeEnum.adBoolean Or SpaltenTyp = ADODB.DataTypeEnum.adNumeric Or SpaltenTyp = ADODB.DataTypeEnum.adDBTimeStamp Then  'NUMERIC Spalte
                     If SpaltenWert <> "" Then
                         rs.Fields(SpaltenName).Value = SpaltenWert
                     End If

@@ -10,6 +10,26 @@ Public Enum LockTypeEnum
     adLockOptimistic = 3
 End Enum
 
+Public Enum ObjectStateEnum
+    adStateClosed = 0
+    adStateOpen = 1
+End Enum
+
+Public Enum EditModeEnum
+    adEditNone = 0
+    adEditInProgress = 1
+    adEditAdd = 2
+End Enum
+
+Public Enum DataTypeEnum
+    adInteger = 3
+    adDouble = 5
+    adBoolean = 11
+    adNumeric = 131
+    adDBTimeStamp = 135
+    adVarWChar = 202
+End Enum
+
 Public Class Connection
     Friend Verbindung As MySqlConnection
 
@@ -67,17 +87,15 @@ Public Class Recordset
         Offen = True
     End Sub
 
-    ' ADO's ObjectStateEnum: adStateClosed 0, adStateOpen 1
-    Public ReadOnly Property State As Integer
+    Public ReadOnly Property State As ObjectStateEnum
         Get
-            Return If(Offen, 1, 0)
+            Return If(Offen, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
         End Get
     End Property
 
-    ' ADO's EditModeEnum: adEditNone 0, adEditInProgress 1, adEditAdd 2
-    Public ReadOnly Property EditMode As Integer
+    Public ReadOnly Property EditMode As EditModeEnum
         Get
-            Return If(Neu, 2, If(Geaendert.Count > 0, 1, 0))
+            Return If(Neu, EditModeEnum.adEditAdd, If(Geaendert.Count > 0, EditModeEnum.adEditInProgress, EditModeEnum.adEditNone))
         End Get
     End Property
 
@@ -135,7 +153,7 @@ Public Class Recordset
     End Sub
 
     Public Sub CancelUpdate()
-        If EditMode = 0 Then Throw New InvalidOperationException("There is no change to cancel.")
+        If EditMode = EditModeEnum.adEditNone Then Throw New InvalidOperationException("There is no change to cancel.")
         If Neu Then
             Zeilen.RemoveAt(Zeile)
             Zeile = ZeileVorNeu
@@ -155,7 +173,7 @@ Public Class Recordset
 
     Public Sub Close()
         If Not Offen Then Throw New InvalidOperationException("The recordset is not open.")
-        If EditMode <> 0 Then Throw New InvalidOperationException("Call Update or CancelUpdate before Close.")
+        If EditMode <> EditModeEnum.adEditNone Then Throw New InvalidOperationException("Call Update or CancelUpdate before Close.")
         Offen = False
         Namen.Clear()
         Typen.Clear()
@@ -179,16 +197,15 @@ Public Class Field
         End Get
     End Property
 
-    ' ADO's DataTypeEnum: adInteger 3, adDouble 5, adBoolean 11, adNumeric 131, adDBTimeStamp 135, adVarWChar 202
-    Public ReadOnly Property Type As Integer
+    Public ReadOnly Property Type As DataTypeEnum
         Get
             Select Case System.Type.GetTypeCode(Satz.Typen(Spalte))
-                Case TypeCode.Int32 : Return 3
-                Case TypeCode.Double : Return 5
-                Case TypeCode.Boolean : Return 11
-                Case TypeCode.Decimal : Return 131
-                Case TypeCode.DateTime : Return 135
-                Case Else : Return 202
+                Case TypeCode.Int32 : Return DataTypeEnum.adInteger
+                Case TypeCode.Double : Return DataTypeEnum.adDouble
+                Case TypeCode.Boolean : Return DataTypeEnum.adBoolean
+                Case TypeCode.Decimal : Return DataTypeEnum.adNumeric
+                Case TypeCode.DateTime : Return DataTypeEnum.adDBTimeStamp
+                Case Else : Return DataTypeEnum.adVarWChar
             End Select
         End Get
     End Property
