@@ -1,4 +1,4 @@
-Imports adodb
+Imports ADODB
 
 Module bas_DatenbankLesenSchreiben
 
